@@ -65,7 +65,7 @@ Public Class MyWebService
 
             Else
 
-                connection.ConnectionString = "DATABASE=smsr;SERVER=203.0.113.10;user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
+                connection.ConnectionString = "DATABASE=smsr;SERVER=" & My.Settings.DatabaseServer & ";user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
                 connection.Open()
             End If
 
@@ -144,7 +144,7 @@ Public Class MyWebService
 
             If Trim(Serverpassword) = "" Then
             Else
-                connection.ConnectionString = "DATABASE=smsr;SERVER=203.0.113.10;user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
+                connection.ConnectionString = "DATABASE=smsr;SERVER=" & My.Settings.DatabaseServer & ";user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
                 connection.Open()
             End If
 
@@ -199,7 +199,7 @@ Public Class MyWebService
 
             Else
 
-                connection.ConnectionString = "DATABASE=smsr;SERVER=203.0.113.10;user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
+                connection.ConnectionString = "DATABASE=smsr;SERVER=" & My.Settings.DatabaseServer & ";user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
                 connection.Open()
             End If
 
@@ -265,7 +265,7 @@ Public Class MyWebService
         End Select
         Dim connection As MySqlConnection = New MySqlConnection
         Try
-            connection.ConnectionString = "DATABASE=smsr;SERVER=203.0.113.10;user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
+            connection.ConnectionString = "DATABASE=smsr;SERVER=" & My.Settings.DatabaseServer & ";user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
             connection.Open()
             Dim cmd As New MySqlCommand("INSERT INTO onlinemobiles (Mobile,Day,Month,Year,Hour,Minute,Second) VALUE (@Mobile,'" & Now.Day & "','" & Now.Month & "','" & Now.Year & "','" & Now.Hour & "','" & Now.Minute & "','" & Now.Second & "')", connection)
             cmd.Parameters.AddWithValue("@Mobile", CurrentMobile)
@@ -317,7 +317,7 @@ Public Function ExecuteUserRequestOld(ByVal ServerProperties As String, ByVal Sq
 
             Else
 
-                connection.ConnectionString = "DATABASE=smsr;SERVER=203.0.113.10;user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
+                connection.ConnectionString = "DATABASE=smsr;SERVER=" & My.Settings.DatabaseServer & ";user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
                 connection.Open()
             End If
 
@@ -387,7 +387,7 @@ Public Function ExecuteUserRequestOld(ByVal ServerProperties As String, ByVal Sq
 
             Else
 
-                connection.ConnectionString = "DATABASE=smsr;SERVER=203.0.113.10;user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
+                connection.ConnectionString = "DATABASE=smsr;SERVER=" & My.Settings.DatabaseServer & ";user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
                 connection.Open()
             End If
             Dim HandleRows As New MySqlCommand("Update userrequest Set SendFromMobile = @PhoneNumber Where Network = @NetWork And ( SendFromMobile = 'NotSetYet' Or SendFromMobile Is Null ) Order By ID  LIMIT @Limitation", connection)
@@ -464,7 +464,7 @@ Public Function ExecuteUserRequestOld(ByVal ServerProperties As String, ByVal Sq
             If Trim(ServerUserName) = "" Then
             Else
 
-                connection.ConnectionString = "DATABASE=smsr;SERVER=203.0.113.10;user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
+                connection.ConnectionString = "DATABASE=smsr;SERVER=" & My.Settings.DatabaseServer & ";user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
                 connection.Open()
             End If
 
@@ -518,7 +518,7 @@ Public Function ExecuteUserRequestOld(ByVal ServerProperties As String, ByVal Sq
 
             If Trim(Serverpassword) = "" Then
             Else
-                connection.ConnectionString = "DATABASE=smsr;SERVER=203.0.113.10;user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
+                connection.ConnectionString = "DATABASE=smsr;SERVER=" & My.Settings.DatabaseServer & ";user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
                 Try
                     connection.Open()
 
