@@ -203,7 +203,8 @@ Public Class MyWebService
                 connection.Open()
             End If
 
-            Dim CommandHandle As New MySqlCommand("INSERT INTO periorityregisteration(UserID,Msg) VALUE (@UserID,@Msg); SELECT @@IDENTITY", connection)
+            Dim Transaction As MySqlTransaction = connection.BeginTransaction
+            Dim CommandHandle As New MySqlCommand("INSERT INTO periorityregisteration(UserID,Msg) VALUE (@UserID,@Msg); SELECT @@IDENTITY", connection, Transaction)
             CommandHandle.Parameters.AddWithValue("@UserID", MyCurrentUser)
             CommandHandle.Parameters.AddWithValue("@Msg", MsgToSend)
 
@@ -220,7 +221,7 @@ Public Class MyWebService
                     Else
 
 
-                        Dim IORequest As New MySqlCommand(arrayOfSqlRequests(f), connection)
+                        Dim IORequest As New MySqlCommand(arrayOfSqlRequests(f), connection, Transaction)
 
 
                         IORequest.ExecuteNonQuery()
@@ -231,6 +232,7 @@ Public Class MyWebService
 
             End If
 
+            Transaction.Commit()
             RetrunedData = "YES"
             Return RetrunedData
 
@@ -267,7 +269,8 @@ Public Class MyWebService
         Try
             connection.ConnectionString = "DATABASE=smsr;SERVER=" & My.Settings.DatabaseServer & ";user id=android;password=" & "YOUR_DB_PASSWORD" & ";port=3306;charset=utf8"
             connection.Open()
-            Dim cmd As New MySqlCommand("INSERT INTO onlinemobiles (Mobile,Day,Month,Year,Hour,Minute,Second) VALUE (@Mobile,'" & Now.Day & "','" & Now.Month & "','" & Now.Year & "','" & Now.Hour & "','" & Now.Minute & "','" & Now.Second & "')", connection)
+            Dim TimeNow As DateTime = Now
+            Dim cmd As New MySqlCommand("INSERT INTO onlinemobiles (Mobile,Day,Month,Year,Hour,Minute,Second) VALUE (@Mobile,'" & TimeNow.Day & "','" & TimeNow.Month & "','" & TimeNow.Year & "','" & TimeNow.Hour & "','" & TimeNow.Minute & "','" & TimeNow.Second & "')", connection)
             cmd.Parameters.AddWithValue("@Mobile", CurrentMobile)
             cmd.ExecuteNonQuery()
 
