@@ -1,5 +1,4 @@
 Imports System.Net.Http
-Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
 Imports Xunit
 
