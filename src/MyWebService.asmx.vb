@@ -544,14 +544,14 @@ Public Function ExecuteUserRequestOld(ByVal ServerProperties As String, ByVal Sq
                 End While
                 ReaderHandle.Close()
 
-                Dim REadSensor As New MySqlCommand("Select * From credit Where user_uid = @UserUid", connection)
-                REadSensor.Parameters.AddWithValue("@UserUid", retVal)
-                Dim readerSensor As MySqlDataReader
-                readerSensor = REadSensor.ExecuteReader
-                While readerSensor.Read
-                    RetrunedData = RetrunedData & readerSensor.GetString(2) & ","
+                Dim ReadCredit As New MySqlCommand("Select * From credit Where user_uid = @UserUid", connection)
+                ReadCredit.Parameters.AddWithValue("@UserUid", retVal)
+                Dim readerCredit As MySqlDataReader
+                readerCredit = ReadCredit.ExecuteReader
+                While readerCredit.Read
+                    RetrunedData = RetrunedData & readerCredit.GetString(2) & ","
                 End While
-                readerSensor.Close()
+                readerCredit.Close()
 
                 Dim cntStatus As New MySqlCommand("Select Count(*) From userrequest Where User = @User And Status = 'Yes' ", connection)
                 cntStatus.Parameters.AddWithValue("@User", retVal)
