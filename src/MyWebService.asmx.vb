@@ -399,9 +399,9 @@ Public Function ExecuteUserRequestOld(ByVal ServerProperties As String, ByVal Sq
             HandleRows.Parameters.AddWithValue("@Limitation", CInt(Limitation))
 
             HandleRows.ExecuteNonQuery()
-            Dim Joey As String = "SELECT  CONCAT('Insert Into SpainPhoneUserRequest (ID,User,Mobile,NetWork,PeriorityId,Status,SendFromMobile,Msg) Values(' , Cast(userrequest.ID As CHAR(50)) ,  ',' ,   CHAR(39) , User , CHAR(39) , ',' ,  CHAR(39) , Mobile , CHAR(39)  , ',' ,   CHAR(39) , Network , CHAR(39)  , ','  , Cast(userrequest.PeriorityId As CHAR(50)) ,  ',' ,  CHAR(39) , Status , CHAR(39)  ,  ',' ,  CHAR(39) , SendFromMobile , CHAR(39) ,  ',' ,  CHAR(39) , Msg , CHAR(39)  ,')' , CHAR(13) , CHAR(10))  FROM  userrequest Inner Join periorityregisteration On userrequest.PeriorityId = periorityregisteration.PeriorityId Where Network = @NetWork And SendFromMobile = @PhoneNumber And Status = 'No' Order By ID  Desc LIMIT  @Limitation"
+            Dim SelectSqlForPhones As String = "SELECT  CONCAT('Insert Into SpainPhoneUserRequest (ID,User,Mobile,NetWork,PeriorityId,Status,SendFromMobile,Msg) Values(' , Cast(userrequest.ID As CHAR(50)) ,  ',' ,   CHAR(39) , User , CHAR(39) , ',' ,  CHAR(39) , Mobile , CHAR(39)  , ',' ,   CHAR(39) , Network , CHAR(39)  , ','  , Cast(userrequest.PeriorityId As CHAR(50)) ,  ',' ,  CHAR(39) , Status , CHAR(39)  ,  ',' ,  CHAR(39) , SendFromMobile , CHAR(39) ,  ',' ,  CHAR(39) , Msg , CHAR(39)  ,')' , CHAR(13) , CHAR(10))  FROM  userrequest Inner Join periorityregisteration On userrequest.PeriorityId = periorityregisteration.PeriorityId Where Network = @NetWork And SendFromMobile = @PhoneNumber And Status = 'No' Order By ID  Desc LIMIT  @Limitation"
 
-            Dim CommandHandle As New MySqlCommand(Joey, connection)
+            Dim CommandHandle As New MySqlCommand(SelectSqlForPhones, connection)
             CommandHandle.Parameters.AddWithValue("@NetWork", NetWork)
             CommandHandle.Parameters.AddWithValue("@PhoneNumber", PhoneNumber)
             CommandHandle.Parameters.AddWithValue("@Limitation", CInt(Limitation))
