@@ -471,8 +471,8 @@ Public Function ExecuteUserRequestOld(ByVal ServerProperties As String, ByVal Sq
                 connection.Open()
             End If
 
-            Dim cntStatus As New MySqlCommand(SqlStr, connection)
-            cntStatus.ExecuteNonQuery()
+            Dim CommandHandle As New MySqlCommand(SqlStr, connection)
+            CommandHandle.ExecuteNonQuery()
             RetrunedData = "YES"
 
             Return RetrunedData
